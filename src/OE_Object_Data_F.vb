@@ -18,7 +18,7 @@ Module OE_Object_Data_F
         If IsNothing(list_tables) Then Exit Sub
 
         ' trigger form attach table
-        Dim attach_form As New OE_OD_Attach_Tables_Form
+        Dim attach_form As New OE_OD_Attach_Table_Form
 
         attach_form.CmbTable.Items.Clear()
         For Each table As String In list_tables

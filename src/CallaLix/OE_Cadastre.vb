@@ -4,7 +4,7 @@ Imports ZwSoft.ZwCAD.DatabaseServices
 Imports ZwSoft.ZwCAD.EditorInput
 Imports ZwSoft.ZwCAD.Geometry
 Imports System.Windows.Forms
-Namespace CallaLix
+Namespace Global.CallaLix
 Public Class OE_Cadastre
     ''' <summary>
     ''' Modal, so it cannot run transparently inside another command. Inserts land-registry parcels.

@@ -9,7 +9,7 @@ Imports System.Data.SQLite
 
 
 
-Namespace CallaLix
+Namespace Global.CallaLix
 Public Class OE_Commands
     ''' <summary>
     ''' Modal, so it cannot run transparently inside another command. Builds the plug-in ribbon.

@@ -7,7 +7,7 @@ Imports System.Windows.Forms
 Imports ZwSoft.ZwCAD.GraphicsInterface
 Imports System.Data.SQLite
 
-Namespace CallaLix
+Namespace Global.CallaLix
 Public Class OE_Crs
 
     ''' <summary>

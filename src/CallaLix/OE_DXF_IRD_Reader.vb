@@ -1,7 +1,7 @@
 Imports ZwSoft.ZwCAD.ApplicationServices
 Imports ZwSoft.ZwCAD.Runtime
 
-Namespace CallaLix
+Namespace Global.CallaLix
 Public Class OE_DXF_IRD_Reader
 
     <CommandMethod("OE_DXF_IRD_SCAN")>

@@ -1,7 +1,7 @@
 Imports ZwSoft.ZwCAD.ApplicationServices
 Imports ZwSoft.ZwCAD.Runtime
 
-Namespace CallaLix
+Namespace Global.CallaLix
 ''' <summary>
 ''' Object-data test commands. Every result goes to the log, not to the command line.
 ''' </summary>

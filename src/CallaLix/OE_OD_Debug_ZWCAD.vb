@@ -3,7 +3,7 @@ Imports ZwSoft.ZwCAD.DatabaseServices
 Imports ZwSoft.ZwCAD.EditorInput
 Imports ZwSoft.ZwCAD.Runtime
 
-Namespace CallaLix
+Namespace Global.CallaLix
 ''' <summary>
 ''' Commands that dump a drawing's dictionaries and entities to the log. Objects are opened here for
 ''' read only.

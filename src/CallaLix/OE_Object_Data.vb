@@ -2,7 +2,7 @@ Imports ZwSoft.ZwCAD.DatabaseServices
 Imports ZwSoft.ZwCAD.EditorInput
 Imports ZwSoft.ZwCAD.Runtime
 Imports ZwSoft.ZwCAD.ApplicationServices
-Namespace CallaLix
+Namespace Global.CallaLix
 Public Class OE_Object_Data
     ''' <summary>
     ''' Modal, so it cannot run transparently inside another command. Shows the object-data palette.

@@ -3,7 +3,7 @@ Imports ZwSoft.ZwCAD.ApplicationServices
 Imports ZwSoft.ZwCAD.DatabaseServices
 Imports ZwSoft.ZwCAD.EditorInput
 
-Namespace CallaLix
+Namespace Global.CallaLix
 ''' <summary>
 ''' Diagnostic commands for coordinate systems. Their results go to the debug output or the helpers
 ''' they call.

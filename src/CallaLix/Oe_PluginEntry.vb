@@ -1,5 +1,5 @@
 Imports ZwSoft.ZwCAD.Runtime
-Namespace CallaLix
+Namespace Global.CallaLix
 ''' <summary>
 ''' Classe d'entrée du module externe, responsable de l'initialisation et de la terminaison du plugin.
 ''' </summary>
