@@ -32,7 +32,7 @@ Namespace ZwSoft.ZwCAD.ApplicationServices
         ''' <summary>Opens a drawing (or a new one when <paramref name="fileName"/> is empty) as the active document.</summary>
         Friend Function Open(fileName As String) As Document
             Dim db As New Database(True, False)
-            Dim name = ""
+            Dim name = "Drawing1.dwg"
             If Not String.IsNullOrEmpty(fileName) Then
                 name = IO.Path.GetFullPath(fileName)
                 db.ReadDwgFile(name, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
@@ -59,7 +59,7 @@ Namespace ZwSoft.ZwCAD.ApplicationServices
             _name = name
             Editor = New Editor(Me)
         End Sub
-        ''' <summary>The drawing's full path; a new drawing is named by its default name only.</summary>
+        ''' <summary>The drawing's full path; a new unsaved drawing has a default name without a folder.</summary>
         Public ReadOnly Property Name As String
             Get
                 Return If(String.IsNullOrEmpty(Database.Filename), _name, Database.Filename)
