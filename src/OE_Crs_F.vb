@@ -206,9 +206,8 @@ Module OE_Crs_F
         OE_Copier_CRS_Depuis_Gabarit("C:\Wellevio_zw\_res\crs\Gabarit.dwg", copyEsri, copyZcad)
     End Sub
     ''' <summary>
-    ''' The two branches return their items in different order. From ZCAD_GEOLOCATION the list is
-    ''' name then code; from ESRI_PRJ it is code then name. Nothing is returned when neither record
-    ''' yields a code.
+    ''' Both branches return the code then the name, as the CRS forms read them. Nothing is
+    ''' returned when neither record yields a code.
     ''' </summary>
     Public Function OE_Load_CRS_To_Form() As List(Of String)
         Dim result As New List(Of String)
@@ -218,8 +217,8 @@ Module OE_Crs_F
             Dim Codepsg As String = OE_Get_epsg_FromWkt2(zcad)
             Dim wkt1 As String = OE_Fichiers_Textes_F.Oe_Fichier_String(WKT1_FOLDER & "\" & Codepsg & ".wkt")
             Dim cs = csFactory.CreateFromWkt(wkt1)
-            result.Add(cs.Name)
             result.Add(cs.AuthorityCode)
+            result.Add(cs.Name)
             Return result
         End If
         If Not IsNothing(esri) Then
