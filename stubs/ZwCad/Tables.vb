@@ -108,6 +108,7 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Public Function AppendEntity(ent As Entity) As ObjectId
             AssertWrite()
             Db.AddObject(ent, Me)
+            If Not ent.HasLayer Then ent.SetLayerRaw(Db.ClayerObj.Name)
             Entities.Add(ent)
             Return ent.ObjectId
         End Function
@@ -182,7 +183,7 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Inherits DBObject
         Friend Kind As String
         Friend Codes As New List(Of TypedValue)
-        Private _layer As String = "0"
+        Private _layer As String
         Friend Overrides ReadOnly Property DxfName As String
             Get
                 Return If(Kind, MyBase.DxfName)
@@ -192,9 +193,10 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
             MyBase.CloneReset()
             Codes = New List(Of TypedValue)(Codes)
         End Sub
+        ''' <summary>A new entity takes the drawing's current layer when it is appended, unless one was set.</summary>
         Public Property Layer As String
             Get
-                Return _layer
+                Return If(_layer, "0")
             End Get
             Set(value As String)
                 AssertWrite()
@@ -205,6 +207,11 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Friend Sub SetLayerRaw(name As String)
             _layer = name
         End Sub
+        Friend ReadOnly Property HasLayer As Boolean
+            Get
+                Return _layer IsNot Nothing
+            End Get
+        End Property
     End Class
 
     Public Class Polyline
