@@ -16,7 +16,7 @@ Module OE_Initialisation_Base_de_registres
         If Bdr_LireOption("InsIgn_LastClef_r") = "" Then Bdr_EcrireOption("InsIgn_LastClef_r", "selection_oe")
         If Bdr_LireOption("InsIgn_LastFader") = "" Then Bdr_EcrireOption("InsIgn_LastFader", "0")
         If Bdr_LireOption("InsIgn_LastFormat_r") = "" Then Bdr_EcrireOption("InsIgn_LastFormat_r", "image/jpeg")
-        If Bdr_LireOption("InsIgn_LastPath") = "" Then Bdr_EcrireOption("InsIgn_LastPath", "C:\Elysee_zw\_tmp\_Ign tiles")
+        If Bdr_LireOption("InsIgn_LastPath") = "" Then Bdr_EcrireOption("InsIgn_LastPath", "C:\Wellevio_zw\_tmp\_Ign tiles")
         If Bdr_LireOption("InsIgn_LastService_r") = "" Then Bdr_EcrireOption("InsIgn_LastService_r", "HR.ORTHOIMAGERY.ORTHOPHOTOS")
         If Bdr_LireOption("InsIgn_LastSize_r") = "" Then Bdr_EcrireOption("InsIgn_LastSize_r", "1024")
         If Bdr_LireOption("InsIgn_LastSrc_r") = "" Then Bdr_EcrireOption("InsIgn_LastSrc_r", "IGNF:LAMB93")
