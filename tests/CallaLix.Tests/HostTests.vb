@@ -13,10 +13,7 @@ Public Class HostTests
         Directory.CreateDirectory(run)
         Try
             ' The resource files under their Windows names, as the start script lays them out.
-            Dim source = Path.Combine(bin, "Wellevio_zw")
-            For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
-                File.Copy(f, Path.Combine(run, "C:\Wellevio_zw\" & f.Substring(source.Length + 1).Replace("/", "\")))
-            Next
+            CopyResources(run)
             Dim drawing = Path.Combine(run, "ird.dxf")
             File.WriteAllText(drawing, Dxf(0, "SECTION", 2, "OBJECTS",
                                            0, "DICTIONARY", 5, "C", 330, "0", 100, "AcDbDictionary", 3, "IrdDscDictionary", 350, "D",

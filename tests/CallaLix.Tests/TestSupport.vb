@@ -15,16 +15,20 @@ Public Module TestSupport
     ''' <summary>Makes each file of Wellevio_zw\ appear as C:\Wellevio_zw\... in the working folder.</summary>
     Public Sub LayOutResources()
         If _laidOut Then Return
-        Dim source = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Wellevio_zw")
         Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
-        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
-            Dim name = "C:\Wellevio_zw\" & f.Substring(source.Length + 1).Replace("/", "\")
-            File.Copy(f, name, True)
-        Next
+        CopyResources(".")
         For Each d In {"C:\Wellevio_zw\_tmp\_log\", "C:\Wellevio_zw\_tmp\_Ign tiles"}
             Directory.CreateDirectory(d)
         Next
         _laidOut = True
+    End Sub
+
+    ''' <summary>Copies each file of Wellevio_zw\ into <paramref name="folder"/> as C:\Wellevio_zw\...</summary>
+    Public Sub CopyResources(folder As String)
+        Dim source = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Wellevio_zw")
+        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+            File.Copy(f, Path.Combine(folder, "C:\Wellevio_zw\" & f.Substring(source.Length + 1).Replace("/", "\")), True)
+        Next
     End Sub
 
     ''' <summary>Writes <paramref name="dxf"/> to a new file (when given) and opens it as the active document.</summary>
