@@ -12,7 +12,7 @@ Module OE_Cadastre_F
 	Dim form As New OE_Cadastre_Form
 	If Not form.ShowDialog().GetValueOrDefault() Then Exit Sub
 
-	Dim codeinsee As String = form.TxtCodeInsee.Text
+	Dim codeinsee As String = form.CodeInsee
 	' The first two digits pick the folder, for example "75056" gives base & "75/75056".
 	Dim Piksi_Cadastre_dxf_url As String = Bdr_LireOption("Cadastre_dxf_url") & Left(codeinsee, 2) & "/" & codeinsee
 

@@ -33,7 +33,7 @@ Module OE_Crs_F
             x.ShowDialog()
             ' Only a confirmed dialog goes on to Set_CRS; closing it otherwise changes nothing.
             If x.state Then
-                If IsNothing(x.SelectedEpsg) Then
+                If String.IsNullOrEmpty(x.SelectedEpsg) Then
                     MsgBox("Pas de systeme sélectionné")
                     Exit Sub
                 End If

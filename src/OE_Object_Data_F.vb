@@ -15,7 +15,7 @@ Module OE_Object_Data_F
         list_tables = OE_OD_GetAllTables()
 
         ' Without a table list there is nothing to attach, so the form is never shown.
-        If IsNothing(list_tables) Then Exit Sub
+        If IsNothing(list_tables) OrElse list_tables.Count = 0 Then Exit Sub
 
         ' trigger form attach table
         Dim attach_form As New OE_OD_Attach_Table_Form

@@ -239,6 +239,9 @@ Namespace ZwSoft.ZwCAD.EditorInput
     Public Class SelectionAddedEventArgs
         Inherits EventArgs
         Public ReadOnly Property AddedObjects As SelectionSet
+        Friend Sub New(added As SelectionSet)
+            AddedObjects = added
+        End Sub
     End Class
     Public Class SelectionRemovedEventArgs
         Inherits EventArgs
@@ -257,6 +260,8 @@ Namespace ZwSoft.ZwCAD.EditorInput
         Public Event SelectionAdded As SelectionAddedEventHandler
         Public Event SelectionRemoved As SelectionRemovedEventHandler
         Public Event PointMonitor As PointMonitorEventHandler
+        ' The objects the last selection picked: what SelectImplied gives.
+        Private _picked As SelectionSet
         Friend Sub New(doc As ApplicationServices.Document)
             _doc = doc
         End Sub
@@ -317,7 +322,7 @@ Namespace ZwSoft.ZwCAD.EditorInput
         Public Function GetSelection() As PromptSelectionResult
             Return GetSelection(New SelectionFilter(New TypedValue() {}))
         End Function
-        ''' <summary>Reads handles separated by spaces, or ALL for every entity of the current space.</summary>
+        ''' <summary>Reads handles separated by spaces, or ALL for every entity of the current space; the picked objects raise SelectionAdded.</summary>
         Public Function GetSelection(filter As SelectionFilter) As PromptSelectionResult
             Dim text = Ask(vbLf & "Select objects (handles or ALL):")
             If text Is Nothing Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
@@ -327,7 +332,12 @@ Namespace ZwSoft.ZwCAD.EditorInput
             Else
                 picked = text.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(AddressOf Lookup).Where(Function(e) e IsNot Nothing)
             End If
-            Return Result(picked.Where(AddressOf filter.Passes))
+            Dim res = Result(picked.Where(AddressOf filter.Passes))
+            If res.Status = PromptStatus.OK Then
+                _picked = res.Value
+                RaiseEvent SelectionAdded(Me, New SelectionAddedEventArgs(res.Value))
+            End If
+            Return res
         End Function
         Public Function SelectAll(filter As SelectionFilter) As PromptSelectionResult
             Return Result(Entities(False).Where(AddressOf filter.Passes))
@@ -338,10 +348,12 @@ Namespace ZwSoft.ZwCAD.EditorInput
             Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(ids))
         End Function
 
-        ' Named only by code that no job reaches: plain declarations.
         Public Function SelectImplied() As PromptSelectionResult
-            Throw New NotImplementedException()
+            If _picked Is Nothing Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            Return New PromptSelectionResult(PromptStatus.OK, _picked)
         End Function
+
+        ' Named only by code that no job reaches: plain declarations.
         Public Function SelectCrossingPolygon(polygon As Point3dCollection, filter As SelectionFilter) As PromptSelectionResult
             Throw New NotImplementedException()
         End Function

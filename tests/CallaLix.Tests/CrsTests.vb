@@ -110,11 +110,14 @@ Public Class CrsTests
 
     <Fact>
     Public Sub Set_CRS_OnDrawingWithRecords_ReplacesTheirSystem()
-        OpenPlainDrawing()
+        Dim doc = OpenPlainDrawing()
         Call New Global.CallaLix.OE_Test().OE_ATEST2()
-        OE_Crs_F.Set_CRS("2056")
-        Assert.Equal({"2056", "CH1903+ / LV95"}, OE_Crs_F.OE_Load_CRS_To_Form())
-        Assert.Equal(File.ReadAllText(CrsFolder & "_Crs_Esri\2056.esriwkt"), OE_Crs_F.OE_Get_Crs_ACAD_ESRI_PRJ())
+        ' The IGNF row of the CRS form's list, as the form hands it on.
+        OE_Crs_F.Set_CRS("LAMB93")
+        Assert.Equal(File.ReadAllText(CrsFolder & "_Crs_Wkt2\LAMB93.wkt2"), OE_Crs_F.OE_Get_Crs_ZCAD_GEOLOCATION())
+        Assert.Equal("LAMB93", OE_Crs_F.OE_Get_epsg_FromWkt2(OE_Crs_F.OE_Get_Crs_ZCAD_GEOLOCATION()))
+        Assert.Equal(File.ReadAllText(CrsFolder & "_Crs_Esri\LAMB93.esriwkt"), OE_Crs_F.OE_Get_Crs_ACAD_ESRI_PRJ())
+        Assert.Contains("RGF93_Lambert_93", File.ReadAllText(doc.Database.Filename))
     End Sub
 
     <Fact>

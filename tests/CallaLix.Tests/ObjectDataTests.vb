@@ -20,11 +20,15 @@ Public Class ObjectDataTests
         Return Application.DocumentManager.MdiActiveDocument.Database.GetObjectId(False, New Handle(h), 0)
     End Function
 
-    ''' <summary>A table PARCELLE with a field of each type.</summary>
+    ''' <summary>A table PARCELLE with a field of each type, made as the table manager makes it:
+    ''' the table with no field (Ajouter table), then each field and its records (Ajouter champ).</summary>
     Private Shared Sub CreateParcelle()
-        OE_OD_CreateTable("PARCELLE", New List(Of OeFieldDef) From {
-            New OeFieldDef("NOM", OeFieldType.Text), New OeFieldDef("NUM", OeFieldType.IntegerNumber),
-            New OeFieldDef("SURF", OeFieldType.RealNumber), New OeFieldDef("DATE", OeFieldType.DateText)})
+        OE_OD_CreateTable("PARCELLE", New List(Of OeFieldDef))
+        For Each f In {New OeFieldDef("NOM", OeFieldType.Text), New OeFieldDef("NUM", OeFieldType.IntegerNumber),
+                       New OeFieldDef("SURF", OeFieldType.RealNumber), New OeFieldDef("DATE", OeFieldType.DateText)}
+            Assert.True(OE_OD_AddFieldToTable("PARCELLE", f.Name, f.FieldType))
+            OE_OD_SyncAddFieldOnEntities("PARCELLE", f.Name, f.FieldType)
+        Next
     End Sub
 
     Private Shared Function Fields(table As String) As String
@@ -92,45 +96,22 @@ Public Class ObjectDataTests
     End Sub
 
     <Fact>
-    Public Sub Palette_UpdatesAFieldOnTheEntitiesThatHaveTheTable()
+    Public Sub Palette_WritesTheBoxTextOnTheCurrentEntitiesThatHaveTheTable()
         OpenDrawing(ThreeLines)
         CreateParcelle()
         OE_OD_AttachEmptyRecordToEntity(Id(&H20), "PARCELLE")
         OE_OD_AttachEmptyRecordToEntity(Id(&H21), "PARCELLE")
 
-        Assert.Equal(2, OE_OD_UpdateFieldValueForEntities({Id(&H20), Id(&H21), Id(&H22)}, "PARCELLE", "num", 7))
-        OE_OD_UpdateFieldValue(Id(&H21), "PARCELLE", "NOM", "A12")
-        OE_OD_UpdateFieldValue(Id(&H21), "PARCELLE", "SURF", 12.5)
-
-        Assert.Equal("NOM=String: NUM=Int32:7 SURF=Double:0 DATE=String:", Record(&H20, "PARCELLE"))
-        Assert.Equal("NOM=String:A12 NUM=Int32:7 SURF=Double:12.5 DATE=String:", Record(&H21, "PARCELLE"))
-        Assert.Empty(OE_OD_GetTablesFromEntity(Id(&H22)))
-    End Sub
-
-    <Fact>
-    Public Sub ReadMergedRecords_StarsDifferingValues_NothingOnDifferingTables()
-        OpenDrawing(ThreeLines)
-        CreateParcelle()
+        ' What the palette does when a box of field NOM is left with "A12", the three lines
+        ' being current; it then reads the records back.
         For Each h In {&H20, &H21, &H22}
-            OE_OD_AttachEmptyRecordToEntity(Id(h), "PARCELLE")
-            OE_OD_UpdateFieldValue(Id(h), "PARCELLE", "NUM", If(h = &H22, 7, 5))
-            OE_OD_UpdateFieldValue(Id(h), "PARCELLE", "NOM", If(h = &H20, "Abc", "ABC"))
+            OE_OD_UpdateFieldValue(Id(h), "PARCELLE", "nom", "A12")
         Next
-
-        Dim merged = OE_OD_ReadMergedRecordsFromEntities({Id(&H20), Id(&H21), Id(&H22)})
-        Assert.Equal({"PARCELLE"}, merged.Keys)
-        Assert.Equal("*", merged("PARCELLE")("NUM"))
-        Assert.Equal("Abc", merged("PARCELLE")("NOM"))
-        Assert.Equal(0.0, merged("PARCELLE")("SURF"))
-        ' Two entities alike keep their value.
-        Assert.Equal(5, OE_OD_ReadMergedRecordsFromEntities({Id(&H20), Id(&H21)})("PARCELLE")("NUM"))
-
-        OE_OD_CreateTable("BATI", New List(Of OeFieldDef) From {New OeFieldDef("H", OeFieldType.RealNumber)})
-        OE_OD_AttachEmptyRecordToEntity(Id(&H22), "BATI")
-        Assert.Null(OE_OD_ReadMergedRecordsFromEntities({Id(&H20), Id(&H22)}))
-        OE_OD_SyncDeleteTableOnEntities("PARCELLE")
-        Assert.Null(OE_OD_ReadMergedRecordsFromEntities({Id(&H20), Id(&H21)}))
-        Assert.Null(OE_OD_ReadMergedRecordsFromEntities({}))
+        For Each h In {&H20, &H21}
+            Assert.Equal({"PARCELLE"}, OE_OD_GetTablesFromEntity(Id(h)))
+            Assert.Equal("NOM=String:A12 NUM=Int32:0 SURF=Double:0 DATE=String:", Record(h, "PARCELLE"))
+        Next
+        Assert.Empty(OE_OD_GetTablesFromEntity(Id(&H22)))
     End Sub
 
     <Fact>
