@@ -9,8 +9,12 @@ Module CallaLix_Ribbon
     Public Sub CallaLix_Ribbon_Maker()
         '_ .RIBBON
         Application.DocumentManager.MdiActiveDocument.SendStringToExecute(("_RIBBON  "), True, False, False)
-        ' If ComponentManager.Ribbon is Nothing at this point, Tabs.Add throws.
+        ' At start-up the ribbon is created by the queued _RIBBON command: the tab is built once it exists.
         Dim Ribbon As RibbonControl = ComponentManager.Ribbon
+        If Ribbon Is Nothing Then
+            AddHandler ComponentManager.ItemInitialized, AddressOf CallaLix_Ribbon_Ready
+            Exit Sub
+        End If
         Dim tab As RibbonTab = New RibbonTab With {.Title = "Oe ZW Tools", .Name = "Oe ZW Tools", .Id = "CALLALIX_TAB"}
         Ribbon.Tabs.Add(tab)
         tab.IsActive = True
@@ -157,5 +161,14 @@ Module CallaLix_Ribbon
         ButtonItem.CommandParameter = "OE_OD_PALETTE "
         ButtonItem.CommandHandler = New CallaLix_Command_Handler()
         panneau4.Source.Items.Add(ButtonItem)
+        For Each Bitmap_Icone In {Bitmap_CRS, Bitmap_CRS_F, Bitmap_Cadastre, Bitmap_Insign, Bitmap_Table_M, Bitmap_OD_A, Bitmap_OD_Pal}
+            Bitmap_Icone.Dispose()
+        Next
+    End Sub
+
+    Private Sub CallaLix_Ribbon_Ready(sender As Object, e As EventArgs)
+        If ComponentManager.Ribbon Is Nothing Then Exit Sub
+        RemoveHandler ComponentManager.ItemInitialized, AddressOf CallaLix_Ribbon_Ready
+        CallaLix_Ribbon_Maker()
     End Sub
 End Module

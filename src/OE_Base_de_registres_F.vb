@@ -47,6 +47,7 @@ Module OE_Base_de_registres_F
         Else
             LaClef.SetValue(Valeur, Contenu)
         End If
+        LaClef.Close()
     End Sub
 
     ''' <summary>
@@ -55,10 +56,10 @@ Module OE_Base_de_registres_F
     ''' </summary>
     Public Function Bdr_LireOption(Clef As String) As String
         Try
-            Dim res = Bdr_LireClef("HKEY_CURRENT_USER\" & "Software\Elisa_zw\Options", Clef).ToString
+            Dim res = Bdr_LireClef("HKEY_CURRENT_USER\" & "Software\Elisa_zw\Options", Clef)
 
             If Not IsNothing(res) Then
-                Return res
+                Return res.ToString
             Else
                 Return ""
             End If

@@ -25,7 +25,7 @@ Module OE_Cadastre_F
 	  Dim LhttpList_dxf As New List(Of String)
 	  For Each lenv In LhttpList
 		If lenv Like "*dxf*" Then
-		  Dim url_dxf As String = Piksi_Cadastre_dxf_url & System.IO.Path.GetFileName(New System.Uri(lenv).AbsolutePath)
+		  Dim url_dxf As String = Piksi_Cadastre_dxf_url & "/" & System.IO.Path.GetFileName(New System.Uri(lenv).AbsolutePath)
 		  Dim Cheminfichiercible_cadastre_dxf As String = Piksi_Cadastre_dxf_chemin & System.IO.Path.GetFileName(New System.Uri(lenv).AbsolutePath)
 		  Dim ok_telecharge_dxf As Boolean = False
 		  ' An archive already on disk is reused without a download, and only new downloads are

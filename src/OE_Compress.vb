@@ -11,16 +11,14 @@ Module OE_Compress
     Public Function Bz2_Extract(ByVal CheminArchAs As String, ByVal chemindecomp As String) As Boolean
 
         Try
-            Dim inStream As Stream = File.OpenRead(CheminArchAs)
-            Dim bZinStream As Stream = New BZip2InputStream(inStream)
-            Dim tarArchive As TarArchive = TarArchive.CreateInputTarArchive(bZinStream)
-
-            tarArchive.ExtractContents(chemindecomp)
-            ' Closed innermost first: tar, then bzip2, then file stream.
-            tarArchive.Close()
-
-            bZinStream.Close()
-            inStream.Close()
+            ' Closed innermost first, on failure too: tar, then bzip2, then file stream.
+            Using inStream As Stream = File.OpenRead(CheminArchAs)
+                Using bZinStream As Stream = New BZip2InputStream(inStream)
+                    Using tarArchive As TarArchive = TarArchive.CreateInputTarArchive(bZinStream)
+                        tarArchive.ExtractContents(chemindecomp)
+                    End Using
+                End Using
+            End Using
 
             Return True
         Catch ex As Exception

@@ -754,20 +754,25 @@ Module OE_Crs_F
                 End Try ' <- fin du Try local
             End Using ' <- fin du Using tr
 
+            ' ────────────────────────────────────────────────────────
+            ' Si tout s’est déroulé sans exception, on procède à la
+            ' sauvegarde éventuelle du fichier, document encore verrouillé.
+            ' ────────────────────────────────────────────────────────
+
+            ' f) Un dessin nommé est sauvegardé sous le même nom (vous pouvez ajuster la version) ;
+            '    un nouveau dessin, dont le nom de fichier est encore son gabarit, ne l'est pas.
+            If doc.IsNamedDrawing Then
+                Try
+                    db.SaveAs(db.Filename, True,
+                          DwgVersion.AC1027,
+                          db.SecurityParameters)
+                Catch ex As System.Exception
+                    Debug.Print(ex.ToString())
+                    Return vbFalse
+                End Try
+            End If
+
         End Using ' <- fin du Using doc
-
-        ' ────────────────────────────────────────────────────────
-        ' Si tout s’est déroulé sans exception, on procède à la
-        ' sauvegarde éventuelle du fichier.
-        ' ────────────────────────────────────────────────────────
-
-        ' f) Si le nom de fichier est non vide, on sauvegarde le DWG
-        '    sous le même nom (vous pouvez ajuster la version).
-        If Not String.IsNullOrWhiteSpace(db.Filename) Then
-            db.SaveAs(db.Filename, True,
-                  DwgVersion.AC1027,
-                  db.SecurityParameters)
-        End If
 
         ' Si on arrive ici, tout s’est bien passé.
         Return vbTrue

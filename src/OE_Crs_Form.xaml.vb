@@ -65,7 +65,7 @@ Partial Public Class OE_Crs_Form
 
 
     Private Sub OE_CB_Type_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles OE_CB_Type.SelectionChanged
-        Update_Grid_By_Type()
+        Update_Grid()
     End Sub
     Private Sub OE_TB_Recherche_TextChanged(sender As Object, e As Controls.TextChangedEventArgs) Handles OE_TB_Recherche.TextChanged
         Update_Grid()

@@ -41,9 +41,9 @@ Module OE_Http
 
     Function Http_Telecharger_Fichier(FIhcierDIstant As String, FichierLocal As String) As Boolean
         Try
-            Dim webClient As New System.Net.WebClient
-            webClient.DownloadFile(FIhcierDIstant, FichierLocal)
-            webClient.Dispose()
+            Using webClient As New System.Net.WebClient
+                webClient.DownloadFile(FIhcierDIstant, FichierLocal)
+            End Using
             Return True
         Catch ex As System.Net.WebException
             Return False

@@ -160,7 +160,7 @@ Public Class OE_Ign_Form
             TB_OutputPath.Text = LastValue
         End If
 
-        MettreAJourValeurService(LastService)
+        MettreAJourValeurService(CB_Services.Text)
 
         ' These labels are set here as well because ValueChanged does not fire when the stored
         ' value is absent and the XAML default stays.

@@ -93,6 +93,8 @@ Module OE_Logger
     Public Function CheminDessin()
 
         Dim doc As Document = ZwSoft.ZwCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        ' Without an open drawing there is no folder to log.
+        If doc Is Nothing Then Return ""
         Dim db As Database = doc.Database
         Dim Ed As Editor = doc.Editor
 

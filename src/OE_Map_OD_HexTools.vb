@@ -509,7 +509,7 @@ Public Module OE_Map_OD_HexTools
         )
 
         ' Désactiver la boîte de dialogue GUI
-        doc.SendStringToExecute("_FILEDIA " & Chr(34) & " 0 " & Chr(34), True, False, False)
+        doc.SendStringToExecute("_FILEDIA 0 ", True, False, False)
 
         Return dxfFile
     End Function

@@ -42,18 +42,16 @@ Module OE_Object_Data_F
         Dim selsetA As SelectionSet = OE_Selection_Filter_Object_Layer("*", "*")
         If IsNothing(selsetA) Then Exit Sub
 
-        ' One failing object ends the loop silently. Objects already handled keep their record,
-        ' and the rest get none.
-        Try
-
-            For Each selectedObject2 As SelectedObject In selsetA
+        ' An object that fails is reported on the command line, and the others still get their record.
+        For Each selectedObject2 As SelectedObject In selsetA
+            Try
 
                 OE_OD_AttachEmptyRecordToEntity(selectedObject2.ObjectId, table_selected)
-            Next
 
-        Catch ex As Exception
-
-        End Try
+            Catch ex As Exception
+                doc.Editor.WriteMessage(vbLf & "Objet " & selectedObject2.ObjectId.Handle.ToString() & " : " & ex.Message)
+            End Try
+        Next
 
     End Sub
 

@@ -48,7 +48,9 @@ Module OE_Object_Data_Manager
             If tablesDict.Contains(tableName) Then
                 ' The old definition is replaced, not merged. Records already attached to entities
                 ' are not changed here.
+                Dim oldId As ObjectId = tablesDict.GetAt(tableName)
                 tablesDict.Remove(tableName)
+                tr.GetObject(oldId, OpenMode.ForWrite).Erase()
             End If
 
             ' Creamos Xrecord que define la tabla:
@@ -137,7 +139,9 @@ Module OE_Object_Data_Manager
             If recDict.Contains(tableName) Then
                 ' Any previous record for this table is replaced wholesale; fields not in values
                 ' are not kept.
+                Dim oldId As ObjectId = recDict.GetAt(tableName)
                 recDict.Remove(tableName)
+                tr.GetObject(oldId, OpenMode.ForWrite).Erase()
             End If
 
             ' Creamos el Xrecord que almacenará el registro (pares nombreCampo/valor)
@@ -230,6 +234,8 @@ Module OE_Object_Data_Manager
 
             Dim xrec As Xrecord =
                 CType(tr.GetObject(recDict.GetAt(tableName), OpenMode.ForRead), Xrecord)
+
+            If xrec.Data Is Nothing Then Return result
 
             Dim data() As TypedValue = xrec.Data.AsArray()
 

@@ -146,6 +146,11 @@ Partial Public Class OE_Object_Data_Table_Manager
         ' The field is removed from the definition first, then from entity records. The grid is
         ' then reloaded from the updated definition.
         Dim okField As Boolean = OE_Object_Data_Manager.OE_OD_DeleteFieldFromTable(tableName, fieldDef.Name)
+        If okField = False Then
+            MessageBox.Show("Le champ n'a pas pu être supprimé.", "Object Data",
+                MessageBoxButton.OK, MessageBoxImage.Error)
+            Exit Sub
+        End If
 
         Dim nbUpdated As Integer = OE_Object_Data_Manager.OE_OD_SyncDeleteFieldOnEntities(tableName, fieldDef.Name)
 

@@ -101,6 +101,8 @@ Module Oe_Ign_F
                 Dim YpgM As Long = (Ville(1).Y - Ville(0).Y)
                 Dim Avgm As Long
                 Dim Aempm As Long
+                ' An outline of zero width covers no area: it has no tile to download.
+                If Xpgm = 0 Then Continue For
 
                 Dim ProgressForm As New OE_Progress_Form
 
@@ -212,9 +214,10 @@ Module Oe_Ign_F
                     Debug.Print("prout")
                     ' Raster images are sent behind other objects after insertion.
                     OE_Xref.OE_SendAllRasterImagesToBack()
+                    ProgressForm.Close()
 
                 Catch ex As _ZwSoft.ZwCAD.Runtime.Exception
-                    ProgressForm.Hide()
+                    ProgressForm.Close()
                     IgnOptForm.Hide()
                     Return
                 End Try
@@ -275,6 +278,14 @@ Module Oe_Ign_F
                 ExtensionType = ImageFormat.Tiff
             Case "image/geotiff"
                 ExtensionType = ImageFormat.Tiff
+            Case "image/geotiff8"
+                ExtensionType = ImageFormat.Tiff
+            Case "image/gif"
+                ExtensionType = ImageFormat.Gif
+            Case "image/png; mode=8bit"
+                ExtensionType = ImageFormat.Png
+            Case "image/tiff8"
+                ExtensionType = ImageFormat.Tiff
         End Select
 
         Return ExtensionType
@@ -287,7 +298,8 @@ Module Oe_Ign_F
         Dim Formatu As String = Split(Format, "/")(0)
         ' WMS 1.3.0 reads BBOX in the axis order of the CRS, so this X,Y order assumes a CRS with
         ' the easting first.
-        Dim retorno As String = PointsMin.X.ToString + "," + PointsMin.Y.ToString + "," + PointsMax.X.ToString + "," + PointsMax.Y.ToString
+        Dim Inv As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim retorno As String = PointsMin.X.ToString(Inv) + "," + PointsMin.Y.ToString(Inv) + "," + PointsMax.X.ToString(Inv) + "," + PointsMax.Y.ToString(Inv)
 
         Debug.Print(retorno)
 
@@ -332,12 +344,13 @@ Module Oe_Ign_F
             Dim client48 As New WebClient
             Try
                 Dim myImageData As Byte() = client48.DownloadData(urlco)
-                ' Image types are decoded and re-saved with FormatImage. Any other type is written
-                ' as raw bytes, and its path is added a third time.
-                If Formatu = "image" Then
+                ' Image types that System.Drawing saves are decoded and re-saved with FormatImage.
+                ' Any other type (svg included) is written as raw bytes, and its path is added a third time.
+                If Formatu = "image" AndAlso FormatImage IsNot Nothing Then
                     Dim memoryStream As New System.IO.MemoryStream(myImageData)
                     Dim myImage As System.Drawing.Image = System.Drawing.Bitmap.FromStream(memoryStream)
                     myImage.Save(Destimer, FormatImage)
+                    myImage.Dispose()
                     memoryStream.Dispose()
                 Else
                     File.WriteAllBytes(Destimer, myImageData)

@@ -65,6 +65,12 @@ Namespace ZwSoft.ZwCAD.ApplicationServices
                 Return If(String.IsNullOrEmpty(Database.Filename), _name, Database.Filename)
             End Get
         End Property
+        ''' <summary>Whether the drawing was opened from or saved to a file.</summary>
+        Public ReadOnly Property IsNamedDrawing As Boolean
+            Get
+                Return Not String.IsNullOrEmpty(Database.Filename)
+            End Get
+        End Property
         Public ReadOnly Property TransactionManager As TransactionManager
             Get
                 Return Database.TransactionManager

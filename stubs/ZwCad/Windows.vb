@@ -44,6 +44,7 @@ Namespace ZwSoft.Windows
 
     Public Class ComponentManager
         Public Shared ReadOnly Property Ribbon As New RibbonControl()
+        Public Shared Event ItemInitialized As EventHandler
     End Class
 
 End Namespace

@@ -152,6 +152,11 @@ Public Class CadastreIgnTests
             bmp.Save(tile, Drawing.Imaging.ImageFormat.Png)
         End Using
         Dim result = New List(Of String) From {tile, name}
+        ' The form's formats that System.Drawing can save each get their image format; svg is kept as downloaded.
+        For Each f In {"image/gif", "image/png; mode=8bit", "image/tiff8", "image/geotiff8"}
+            Assert.NotNull(Oe_Ign_F.ImageFormatTypeDraw(f))
+        Next
+        Assert.Null(Oe_Ign_F.ImageFormatTypeDraw("image/svg+xml"))
 
         ' What InsertIgnTiles does next with the tile of lower corner 1000,2000 and side 1000.
         OE_Calques_F.CalqueCourant("0_IGN")

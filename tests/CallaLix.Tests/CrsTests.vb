@@ -43,6 +43,7 @@ Public Class CrsTests
             Assert.Equal("512", Bdr_LireOption("InsIgn_LastSize_r"))
             Assert.Equal("IGNF:LAMB93", Bdr_LireOption("InsIgn_LastSrc_r"))
             Assert.Equal("selection_oe", Bdr_LireOption("InsIgn_LastClef_r"))
+            Assert.Equal("", Bdr_LireOption("InsIgn_NotStored"))
             Assert.StartsWith("https://cadastre.data.gouv.fr/", Bdr_LireOption("Cadastre_dxf_url"))
             ' The IGN form saves its tiles in this folder.
             Assert.True(Directory.Exists(Bdr_LireOption("InsIgn_LastPath")))
@@ -86,6 +87,12 @@ Public Class CrsTests
             End Using
             Assert.Equal(UnitsValue.Meters, saved.Insunits)
         End Using
+
+        ' A drawing that can no longer be saved where it was opened: the command ends without an error.
+        File.Delete(doc.Database.Filename)
+        Directory.CreateDirectory(doc.Database.Filename)
+        Call New Global.CallaLix.OE_Test().OE_ATEST2()
+        Directory.Delete(doc.Database.Filename)
     End Sub
 
     <Fact>

@@ -116,7 +116,7 @@ Public Class ObjectDataTests
 
     <Fact>
     Public Sub ReadPalette_ReadsTheCadastreRecordOfThePickedEntity()
-        ' Line 21 of the drawing holds a CADASTRE record and a BATI one, line 20 none.
+        ' Line 21 of the drawing holds a CADASTRE record, a BATI one and an empty one, line 20 none.
         OpenDrawing(Dxf(
             0, "SECTION", 2, "ENTITIES",
             0, "LINE", 5, "20", 8, "0",
@@ -124,13 +124,16 @@ Public Class ObjectDataTests
             0, "ENDSEC", 0, "SECTION", 2, "OBJECTS",
             0, "DICTIONARY", 5, "C", 330, "0", 100, "AcDbDictionary",
             0, "DICTIONARY", 5, "40", 330, "21", 100, "AcDbDictionary", 3, "OE_OBJECTDATA", 350, "41",
-            0, "DICTIONARY", 5, "41", 330, "40", 100, "AcDbDictionary", 3, "BATI", 350, "42", 3, "CADASTRE", 350, "43",
+            0, "DICTIONARY", 5, "41", 330, "40", 100, "AcDbDictionary", 3, "BATI", 350, "42", 3, "CADASTRE", 350, "43", 3, "VIDE", 350, "44",
             0, "XRECORD", 5, "42", 330, "41", 100, "AcDbXrecord", 1, "H", 40, "6.5",
             0, "XRECORD", 5, "43", 330, "41", 100, "AcDbXrecord", 1, "SECTION", 1, "AB", 1, "NUMERO", 90, "12", 1, "SURF", 40, "250.5",
+            0, "XRECORD", 5, "44", 330, "41", 100, "AcDbXrecord",
             0, "ENDSEC", 0, "EOF"))
         ' What the command reads once the entity is picked, then hands to the palette (WPF).
         Assert.Equal("SECTION=String:AB NUMERO=Int32:12 SURF=Double:250.5", Record(&H21, "CADASTRE"))
         Assert.Empty(OE_OD_ReadRecordFromEntity(Id(&H20), "CADASTRE"))
+        ' A record left with no data, as Supprimer champ leaves one whose only field it removed.
+        Assert.Empty(OE_OD_ReadRecordFromEntity(Id(&H21), "VIDE"))
     End Sub
 
 End Class
