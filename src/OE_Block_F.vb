@@ -52,13 +52,13 @@ Module OE_Block_F
 	Dim aDoc As Document = Application.DocumentManager.MdiActiveDocument
 	Dim ThisDrawing As Database = aDoc.Database
 	Dim Trouve As Boolean = False
+	Dim dbBlock As New Database
 
 	Try
 
 	  'Lecture du fichier à importer
 	  Dim fic As New IO.FileInfo(CHemin)
 	  Dim sExt As String = fic.Extension
-	  Dim dbBlock As New Database
 	  If sExt.ToUpper = ".DWG" Then
 		dbBlock.ReadDwgFile(CHemin, IO.FileShare.Read, True, "")
 	  Else
@@ -81,12 +81,9 @@ Module OE_Block_F
 		Catch ex As Exception
 		  Trouve = False
 		  ThisDrawing.Insert(sBlockName, dbBlock, True)
-		  dbBlock.Dispose()
 		End Try
 		LeTrans.Commit()
 	  End Using
-
-	  ThisDrawing.Dispose()
 
 	  Dim nId As ObjectId = Block_Insertion_Reference_ObjectId(sBlockName, LePoint3D, LaRotation, Echelle)
 
@@ -94,6 +91,8 @@ Module OE_Block_F
 
 	Catch ex As Exception
 	  OE_Logger.Logger_ecrire(ex.ToString)
+	Finally
+	  dbBlock.Dispose()
 	End Try
 
   End Function

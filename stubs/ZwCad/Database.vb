@@ -218,7 +218,9 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
             copy.WriteEnabled = False
         End Sub
 
+        ''' <summary>Frees the drawing: its objects are gone, so a later use of it fails.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
+            Clear()
         End Sub
     End Class
 
