@@ -174,7 +174,7 @@ Module OE_Calques_F
                     Else
                         'le calque n'existe pas, il faut le créer, puis le mettre courant
                         CalqueCreer(NomCalque)
-                        CalqueCourant(NomCalque)
+                        If lymTbl.Has(NomCalque) Then CalqueCourant(NomCalque)
                     End If
                     ' Commit keeps the thaw and the new Clayer. Disposing without it rolls them
                     ' back.
@@ -205,8 +205,8 @@ Module OE_Calques_F
                 Dim lymTbl As LayerTable
                 lymTbl = lTrans.GetObject(db.LayerTableId, OpenMode.ForRead)
                 ' Each listed name gets its own pass over the whole table. That pass freezes every
-                ' layer whose name differs from that one name. The comparison is exact and, under
-                ' the default Option Compare Binary, case-sensitive.
+                ' layer whose name is not in the list. The comparison is exact and, under the
+                ' default Option Compare Binary, case-sensitive.
                 For t As Integer = 0 To UBound(FilterArray)
                     For Each ObjID As ObjectId In lymTbl
                         ' Open the Layer table record for write 
@@ -220,7 +220,7 @@ Module OE_Calques_F
                             lymTblRc.IsFrozen = False
                             CalqueCourant(FilterArray(t).ToString)
 
-                        Else
+                        ElseIf Array.IndexOf(FilterArray, lymTblRc.Name.ToString) < 0 Then
                             lymTblRc.IsFrozen = True
                         End If
                     Next
@@ -698,7 +698,7 @@ Module OE_Calques_F
             End Using
             Dim EndBoucle As Boolean = OE_Epp_F.ListeToTableauExistant(0, CheminTableau, Feuille, MesCalques)
 
-            Return False
+            Return EndBoucle
         Catch ex As Exception 'il n'y avait pas de layer state nommé
             Debug.Print("")
         End Try
@@ -810,7 +810,7 @@ Module OE_Calques_F
                 Dim masque = lsMgr.GetLayerStateMask(Nom)
                 Dim calques As System.Collections.ArrayList = lsMgr.GetLayerStateLayers(Nom, True)
 
-                lsMgr.RestoreLayerState(Nom, ObjectId.Null, 1, LayerStateMasks.[On] Or LayerStateMasks.Frozen Or LayerStateMasks.Locked Or LayerStateMasks.Plot Or LayerStateMasks.NewViewport Or LayerStateMasks.Color Or LayerStateMasks.LineType Or LayerStateMasks.LineWeight Or LayerStateMasks.CurrentViewport)
+                lsMgr.RestoreLayerState(Nom, VP.ObjectId, 1, LayerStateMasks.[On] Or LayerStateMasks.Frozen Or LayerStateMasks.Locked Or LayerStateMasks.Plot Or LayerStateMasks.NewViewport Or LayerStateMasks.Color Or LayerStateMasks.LineType Or LayerStateMasks.LineWeight Or LayerStateMasks.CurrentViewport)
             Catch ex As Exception 'il n'y avait pas de layer state nommé
                 Debug.Print("")
             End Try
@@ -824,7 +824,7 @@ Module OE_Calques_F
         Dim LeDossier As String = "C:\Wellevio\_tmp\_las\LSRecLSLoad"
         Dim MonDossier As New System.IO.DirectoryInfo(LeDossier)
         ' Only top-level files matching this pattern become choices.
-        Dim MesFichiersDllist2 As System.IO.FileSystemInfo() = (MonDossier.GetFileSystemInfos("SYTETRO*.las", IO.SearchOption.TopDirectoryOnly))
+        Dim MesFichiersDllist2 As System.IO.FileSystemInfo() = (MonDossier.GetFileSystemInfos("OE_*.las", IO.SearchOption.TopDirectoryOnly))
         Dim KeySaved As String = OE_Base_de_registres_F.Bdr_LireOption("LayerStates")
         Try
             Dim liste As New List(Of String)
@@ -850,12 +850,14 @@ Module OE_Calques_F
             If KeySaved <> "" Then maboite.Keywords.Default = KeySaved Else maboite.Keywords.Default = "Nouveau"
             maboite.AllowNone = False
             Dim maReponse As PromptResult = acDoc.Editor.GetKeywords(maboite)
+            If maReponse.Status <> PromptStatus.OK Then Return False
             Dim Nom As String
             If maReponse.StringResult = "Nouveau" Then
                 Dim maDemande As New PromptStringOptions("Entrez nom sauvegarde, max 4 caratères :")
                 ' With spaces disallowed, pressing space ends the input as Enter does.
                 maDemande.AllowSpaces = False
                 Dim maReponseStr As PromptResult = acDoc.Editor.GetString(maDemande)
+                If maReponseStr.Status <> PromptStatus.OK Then Return False
                 Nom = maReponseStr.StringResult
             Else
                 Nom = maReponse.StringResult
@@ -878,7 +880,7 @@ Module OE_Calques_F
         Dim acDoc As Document = ZwSoft.ZwCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         Dim LeDossier As String = "C:\Wellevio\_tmp\_las\LSRecLSLoad"
         Dim MonDossier As New System.IO.DirectoryInfo(LeDossier)
-        Dim MesFichiersDllist2 As System.IO.FileSystemInfo() = (MonDossier.GetFileSystemInfos("SYTETRO*.las", IO.SearchOption.TopDirectoryOnly))
+        Dim MesFichiersDllist2 As System.IO.FileSystemInfo() = (MonDossier.GetFileSystemInfos("OE_*.las", IO.SearchOption.TopDirectoryOnly))
         Dim KeySaved As String = OE_Base_de_registres_F.Bdr_LireOption("LayerStates")
         Try
             Dim liste As New List(Of String)
@@ -902,6 +904,7 @@ Module OE_Calques_F
             If KeySaved <> "" Then maboite.Keywords.Default = KeySaved Else maboite.Keywords.Default = "Nouveau"
             maboite.AllowNone = False
             Dim maReponse As PromptResult = acDoc.Editor.GetKeywords(maboite)
+            If maReponse.Status <> PromptStatus.OK Then Return False
             ' This stores the picked keyword, which Nom overwrites below. For Nouveau, the typed
             ' name wins.
             OE_Base_de_registres_F.Bdr_EcrireOption("LayerStates", maReponse.StringResult)
@@ -910,6 +913,7 @@ Module OE_Calques_F
                 Dim maDemande As New PromptStringOptions("Entrez nom sauvegarde, max 4 caratères :")
                 maDemande.AllowSpaces = False
                 Dim maReponseStr As PromptResult = acDoc.Editor.GetString(maDemande)
+                If maReponseStr.Status <> PromptStatus.OK Then Return False
                 Nom = maReponseStr.StringResult
             Else
                 Nom = maReponse.StringResult

@@ -60,10 +60,11 @@ Module OE_Polyline_F
             Dim Plinge As Polyline
             Using ltrans As Transaction = lDb.TransactionManager.StartTransaction
                 Plinge = ltrans.GetObject(lObjectID, lopenMode)
+                ltrans.Commit()
             End Using
             Return Plinge
         Catch ex As Exception
-            Debug.Print("")
+            Debug.Print(ex.ToString)
         End Try
     End Function
     ''' <summary>

@@ -104,7 +104,7 @@ Module OE_Xref
 
             End Using
         Catch ex As System.Exception
-
+            OE_Logger.Logger_ecrire(ex.ToString)
         End Try
     End Sub
     ''' <summary>
@@ -233,6 +233,7 @@ Module OE_Xref
                 tr.Commit()
 
             End Using
+            InsererRaster2 = True
         Catch ex As System.Exception
 
         End Try
@@ -273,8 +274,8 @@ Module OE_Xref
                 If imgDict.Contains(Nom) Then
 
                     imageDefId = imgDict.GetAt(Nom)
-                    ' This definition is only read, so it is opened for read.
-                    rasterDef = tr.GetObject(imageDefId, OpenMode.ForRead)
+                    ' Associating the image writes to this definition, so it is opened for write.
+                    rasterDef = tr.GetObject(imageDefId, OpenMode.ForWrite)
 
                 Else
 
