@@ -83,17 +83,24 @@ Module Oe_Ign_F
             Else
                 listSelPolyline = Oe_Selection_F.OE_Selection_Filter_Object_Layer("LWPOLYLINE", "*")
 
-                For Each ObjID In listSelPolyline
-                    Polyligne3D = OE_Polyline_F.OE_GetPolylineFromObjectID(ObjID.objectid, OpenMode.ForRead)
+                ' A cancelled selection gives Nothing: there is no outline to cover.
+                If IsNothing(listSelPolyline) Then Return
 
-                    Listvertex = New List(Of Point2d)
-                    Listvertex = OE_Polyline_F.OE_GetVertexs2D_tollist(Polyligne3D)
+                ' Each polyline is read inside this transaction, which keeps it open while its vertices are read.
+                Using trPoly As Transaction = l_db.TransactionManager.StartTransaction()
+                    For Each ObjID In listSelPolyline
+                        Polyligne3D = OE_Polyline_F.OE_GetPolylineFromObjectID(ObjID.objectid, OpenMode.ForRead)
 
-                    ListvertexClean = New List(Of Point2d)
-                    ListvertexClean = OE_Polyline_F.OE_GetMaxAndMinVertex(Listvertex)
+                        Listvertex = New List(Of Point2d)
+                        Listvertex = OE_Polyline_F.OE_GetVertexs2D_tollist(Polyligne3D)
 
-                    ListListvertexCopyClean.Add(ListvertexClean)
-                Next
+                        ListvertexClean = New List(Of Point2d)
+                        ListvertexClean = OE_Polyline_F.OE_GetMaxAndMinVertex(Listvertex)
+
+                        ListListvertexCopyClean.Add(ListvertexClean)
+                    Next
+                    trPoly.Commit()
+                End Using
 
             End If
             For Each Ville In ListListvertexCopyClean

@@ -382,8 +382,9 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Public Shared Sub EnableReactors(enable As Boolean)
             _reactors = enable
         End Sub
-        ''' <summary>Links the image to its definition: the definition lists the image among its reactors.</summary>
+        ''' <summary>Links the image to its definition, which must be open for write: the definition lists the image among its reactors.</summary>
         Public Sub AssociateRasterDef(def As RasterImageDef)
+            If _reactors Then def.AssertWrite()
             ImageDefId = def.ObjectId
             If _reactors AndAlso Not def.Reactors.Contains(Me) Then def.Reactors.Add(Me)
         End Sub

@@ -180,6 +180,8 @@ Public Class CadastreIgnTests
             Assert.Equal(New Vector3d(0, 500, 0), img.Orientation.Yaxis)
             Assert.Equal(30, CInt(img.Fade))
         End Using
+        ' The same tile inserted again by a later run on that window reuses its definition.
+        Assert.True(OE_Xref.InsererRaster3(result(1), result(0), 0, 1000, 30, New Point3d(1000, 2000, 0)))
         File.Delete(tile)
     End Sub
 
