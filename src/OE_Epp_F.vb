@@ -7,16 +7,17 @@ Module OE_Epp_F
 
     ''' <summary>
     ''' The template file is only read. The copy is written to CheminEnregirtsrement. When the
-    ''' template does not exist, the result is Nothing.
+    ''' template does not exist, cannot be read or cannot be copied, the result is Nothing.
     ''' </summary>
     Function OuvrirTemplateEnregistrerSous(ByVal CheminFichierTemplate As String, ByVal CheminEnregirtsrement As String)
 
         If IO.File.Exists(CheminFichierTemplate) Then
 
-            Dim stream1 As New FileStream(CheminFichierTemplate, FileMode.Open)
+            Dim stream1 As New FileStream(CheminFichierTemplate, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim nouveauClasseur As New IO.FileInfo(CheminEnregirtsrement)
-            Dim PackExcel As New ExcelPackage(stream1)
+            Dim PackExcel As ExcelPackage
             Try
+                PackExcel = New ExcelPackage(stream1)
                 With PackExcel
                     .Workbook.Properties.Author = "Jean Dupont Bureau Exemple contact@bureau-exemple.example"
                     .Workbook.Properties.Company = "Bureau Exemple"
@@ -44,7 +45,7 @@ Module OE_Epp_F
                 Using pack = New ExcelPackage(fichier)
                     Try
                         Dim FeuillePhoto = pack.Workbook.Worksheets("Photos")
-                        Dim CountLin = FeuillePhoto.Dimension.Rows
+                        Dim CountLin = FeuillePhoto.Dimension.End.Row
                         For i = 2 To CountLin
                             If FeuillePhoto.Cells(i, 1).Text <> "" Then
                                 Debug.Print(FeuillePhoto.Cells(i, 1).Text)
@@ -75,9 +76,10 @@ Module OE_Epp_F
 
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Dim stream1 As New FileStream(Chemin, FileMode.Open)
-                Dim ClasseurTemp As New ExcelPackage(stream1)
+                Dim stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                Dim ClasseurTemp As ExcelPackage
                 Try
+                    ClasseurTemp = New ExcelPackage(stream1)
                     Return ClasseurTemp.Workbook.Worksheets.Count()
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
@@ -103,9 +105,10 @@ Module OE_Epp_F
 
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Dim stream1 As New FileStream(Chemin, FileMode.Open)
-                Dim ClasseurTemp As New ExcelPackage(stream1)
+                Dim stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                Dim ClasseurTemp As ExcelPackage
                 Try
+                    ClasseurTemp = New ExcelPackage(stream1)
                     Dim liste As New List(Of String)
                     For Each Var In ClasseurTemp.Workbook.Worksheets
                         liste.Add(Var.Name.ToString)
@@ -154,14 +157,14 @@ Module OE_Epp_F
 
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Using stream1 As New FileStream(Chemin, FileMode.Open)
+                Using stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Dim ClasseurTemp As ExcelPackage
                     Try
                         ClasseurTemp = New ExcelPackage(stream1)
                         Dim FeuilleTemp = ClasseurTemp.Workbook.Worksheets
                         Dim FeuilleTest As ExcelWorksheet = FeuilleTemp(Feuille)
-                        Dim Nblign = FeuilleTest.Dimension.Rows
-                        Dim NbCol = FeuilleTest.Dimension.Columns
+                        Dim Nblign = FeuilleTest.Dimension.End.Row
+                        Dim NbCol = FeuilleTest.Dimension.End.Column
 
 
                         ' The array is indexed (column, row), so it is the transpose of the sheet.
@@ -208,8 +211,8 @@ Module OE_Epp_F
 
     ''' <summary>
     ''' Any existing file with the same name is replaced. Each inner list becomes one line with its
-    ''' items joined by separateur: {"a","b"} with ";" gives "a;b". The result is True even when
-    ''' writing failed.
+    ''' items joined by separateur: {"a","b"} with ";" gives "a;b"; a Nothing item gives an empty
+    ''' field. The result is False when writing failed.
     ''' </summary>
     Function LList_to_csv(llist As List(Of List(Of String)), ByVal chemin$, ByVal nomfichier$, ByVal separateur$) As Boolean
 
@@ -245,7 +248,7 @@ Module OE_Epp_F
                     If compteur > 0 Then
                         section += separateur
                     End If
-                    section += item.ToString
+                    section += item
                     compteur += 1
                 Next
 
@@ -255,6 +258,8 @@ Module OE_Epp_F
 
         Catch ex As Exception
             Debug.Print("")
+            If sWriter IsNot Nothing Then sWriter.Close()
+            Return False
         End Try
 
         If sWriter IsNot Nothing Then
@@ -269,7 +274,7 @@ Module OE_Epp_F
         Dim MaListe As New List(Of List(Of String))
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Using stream1 As New FileStream(Chemin, FileMode.Open)
+                Using stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Try
 
                         Dim ClasseurTemp As New ExcelPackage(stream1)
@@ -277,8 +282,8 @@ Module OE_Epp_F
 
                         Dim FeuilleTest As ExcelWorksheet = FeuilleTemp(Feuille)
 
-                        Dim Nblign As Integer = FeuilleTest.Dimension.Rows
-                        Dim NbCol As Integer = FeuilleTest.Dimension.Columns
+                        Dim Nblign As Integer = FeuilleTest.Dimension.End.Row
+                        Dim NbCol As Integer = FeuilleTest.Dimension.End.Column
 
                         For LigIndex = 0 To Nblign - 1
 
@@ -334,8 +339,8 @@ Module OE_Epp_F
                     If ws Is Nothing Then Return out
                     If ws.Dimension Is Nothing Then Return out  ' feuille vide
 
-                    Dim rows As Integer = ws.Dimension.Rows
-                    Dim cols As Integer = ws.Dimension.Columns
+                    Dim rows As Integer = ws.Dimension.End.Row
+                    Dim cols As Integer = ws.Dimension.End.Column
 
                     ' 1) éviter .Cells à répétition : on prend toute la zone
                     Dim valeurBrute As Object = ws.Cells(1, 1, rows, cols).Value
@@ -381,14 +386,14 @@ Module OE_Epp_F
 
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Using stream1 As New FileStream(Chemin, FileMode.Open)
+                Using stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Dim ClasseurTemp As ExcelPackage
                     Try
                         ClasseurTemp = New ExcelPackage(stream1)
                         Dim FeuilleTemp = ClasseurTemp.Workbook.Worksheets
                         Dim FeuilleTest As ExcelWorksheet = FeuilleTemp(Feuille)
-                        Dim Nblign = FeuilleTest.Dimension.Rows
-                        Dim NbCol = FeuilleTest.Dimension.Columns
+                        Dim Nblign = FeuilleTest.Dimension.End.Row
+                        Dim NbCol = FeuilleTest.Dimension.End.Column
 
                         Dim ListeTemp As New List(Of String)
 
@@ -419,15 +424,16 @@ Module OE_Epp_F
 
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Dim stream1 As New FileStream(Chemin, FileMode.Open)
-                Dim ClasseurTemp As New ExcelPackage(stream1)
+                Dim stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                Dim ClasseurTemp As ExcelPackage
                 Try
+                    ClasseurTemp = New ExcelPackage(stream1)
 
 
                     Dim FeuilleTemp = ClasseurTemp.Workbook.Worksheets
                     Dim FeuilleTest As ExcelWorksheet = FeuilleTemp(Feuille)
-                    Dim Nblign = FeuilleTest.Dimension.Rows
-                    Dim NbCol = FeuilleTest.Dimension.Columns
+                    Dim Nblign = FeuilleTest.Dimension.End.Row
+                    Dim NbCol = FeuilleTest.Dimension.End.Column
 
                     Dim Tableau(NbCol - 1, Nblign - 1)
                     For ColIndex = 0 To NbCol - 1
@@ -470,15 +476,16 @@ Module OE_Epp_F
 
         If IO.File.Exists(Chemin) Then
             If Chemin Like "*.xlsx" Then
-                Dim stream1 As New FileStream(Chemin, FileMode.Open)
-                Dim ClasseurTemp As New ExcelPackage(stream1)
+                Dim stream1 As New FileStream(Chemin, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                Dim ClasseurTemp As ExcelPackage
                 Try
+                    ClasseurTemp = New ExcelPackage(stream1)
 
 
                     Dim FeuilleTemp = ClasseurTemp.Workbook.Worksheets
                     Dim FeuilleTest As ExcelWorksheet = FeuilleTemp(Feuille)
-                    Dim Nblign = FeuilleTest.Dimension.Rows
-                    Dim NbCol = FeuilleTest.Dimension.Columns
+                    Dim Nblign = FeuilleTest.Dimension.End.Row
+                    Dim NbCol = FeuilleTest.Dimension.End.Column
 
                     Dim Tableau(NbCol - 1, Nblign - 1)
                     For ColIndex = 0 To NbCol - 1
@@ -614,6 +621,7 @@ Module OE_Epp_F
             Pack.Workbook.Properties.Author = "Jean Dupont Bureau Exemple contact@bureau-exemple.example"
             Pack.Workbook.Properties.Company = "Bureau Exemple"
             Pack.Save()
+            ListeToTableauExistant = True
             Pack.Dispose()
             Pack.Dispose()
         Catch
@@ -677,6 +685,7 @@ Module OE_Epp_F
                 Pack.Workbook.Properties.Author = "Jean Dupont Bureau Exemple contact@bureau-exemple.example"
                 Pack.Workbook.Properties.Company = "Bureau Exemple"
                 Pack.Save()
+                ListeToTableau = True
                 Pack.Dispose()
                 Pack.Dispose()
             Catch
@@ -694,12 +703,13 @@ Module OE_Epp_F
     ''' package, so the caller owns the package and must dispose it.
     ''' </summary>
     Function ClasseurOuvrir(Chemin As String) As ExcelPackage
-        Dim stream1 As FileStream
+        Dim stream1 As FileStream = Nothing
         Try
             stream1 = New FileStream(Chemin, FileMode.Open)
             Dim ClasseurTemp As New ExcelPackage(stream1)
             Return ClasseurTemp
         Catch ex As Exception
+            If stream1 IsNot Nothing Then stream1.Close()
             Return Nothing
         End Try
     End Function

@@ -75,4 +75,48 @@ Public Class CrsRulesTests
         Assert.Equal({"2154", "projected", "", "France", "", "", "RGF93 v1 / Lambert-93"}, fav(0))
     End Sub
 
+    <Fact>
+    Public Sub Classeur_UnreadableOffsetAndWrites()
+        Dim dir = Path.Combine(Path.GetTempPath(), "callalix_epp_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        ' A file that is no package gives each reader's documented fallback.
+        Dim bad = Path.Combine(dir, "bad.xlsx")
+        File.WriteAllText(bad, "not a workbook")
+        Assert.Equal(-1, OE_Epp_F.NombreFeuille(bad))
+        Assert.Null(OE_Epp_F.ListeNomFeuille(bad))
+        Assert.Null(OE_Epp_F.ClasseurToArrayColor(bad, 1))
+        Assert.Null(OE_Epp_F.ClasseurToArrayBold(bad, 1))
+        Assert.Null(OE_Epp_F.OuvrirTemplateEnregistrerSous(bad, Path.Combine(dir, "bad_copy.xlsx")))
+
+        ' Used ranges B2:C3 and A2:A3: rows and columns stay where the sheet has them.
+        Dim book = Path.Combine(dir, "book.xlsx")
+        Using pack As New OfficeOpenXml.ExcelPackage(New FileInfo(book))
+            pack.Workbook.Worksheets.Add("s").Cells("B2").Value = "a"
+            pack.Workbook.Worksheets("s").Cells("C3").Value = "b"
+            pack.Workbook.Worksheets.Add("t").Cells("A2").Value = "x"
+            pack.Workbook.Worksheets("t").Cells("A3").Value = "y"
+            pack.Save()
+        End Using
+        Assert.Equal({"", "", "b"}, OE_Epp_F.ClasseurToLists(book, "s")(2))
+        Assert.Equal({"", "", "b"}, OE_Epp_F.Fast_ClasseurToLists(book, "s")(2))
+        Assert.Equal({"", "x", "y"}, OE_Epp_F.ClasseurToList(book, "t"))
+
+        Assert.True(OE_Epp_F.ListeToTableauExistant(0, book, "t", New List(Of List(Of String)) From {New List(Of String) From {"z"}}))
+        ' The template and a read workbook are held open for writing elsewhere, as by a spreadsheet program.
+        Using held = File.Open(book, FileMode.Open, FileAccess.ReadWrite, FileShare.Read)
+            Using copy = OE_Epp_F.OuvrirTemplateEnregistrerSous(book, Path.Combine(dir, "copy.xlsx"))
+                Assert.NotNull(copy)
+            End Using
+            Assert.Equal("z", OE_Epp_F.ClasseurToLists(book, "t")(0)(0))
+        End Using
+        Assert.Equal("z", OE_Epp_F.ClasseurToList(Path.Combine(dir, "copy.xlsx"), "t")(0))
+
+        ' A Nothing item is an empty field and the lines after it are written; a failed write gives False.
+        Dim rows As New List(Of List(Of String)) From {New List(Of String) From {"a", Nothing, "b"}, New List(Of String) From {"c"}}
+        Assert.True(OE_Epp_F.LList_to_csv(rows, dir, "log.csv", ";"))
+        Assert.Equal("a;;b" & Environment.NewLine & "c" & Environment.NewLine, File.ReadAllText(dir & "\log.csv"))
+        Directory.CreateDirectory(dir & "\taken.csv")
+        Assert.False(OE_Epp_F.LList_to_csv(rows, dir, "taken.csv", ";"))
+    End Sub
+
 End Class
