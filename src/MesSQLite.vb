@@ -92,7 +92,7 @@ Module MesSqlite
                 Dim UneListeCol As New List(Of String)
                 Dim c = 0
                 For Each col In ListFieldSelect
-
+                    UneListeCol.Add(col)
                     If col = "geom" Then
                         GeoIndex = c
                         GeoFlag = True
@@ -104,14 +104,14 @@ Module MesSqlite
             End If
             Dim ListeGEoText As New List(Of String)
             If GeoFlag Then
-                Dim strGEO As String = "SELECT  AsText(geom)  FROM " & table
+                Dim strGEO As String = Slite_QueryString_Buyilder(table, New List(Of String) From {"geom"}, ListCondFIeld, ListCondValues, listOperateur)
 
                 Dim AdaptGEO As New SQLiteDataAdapter(strGEO, CNT)
                 'remplissage de la datatable par l'adapteur
                 AdaptGEO.Fill(dtGeo)
                 Debug.Print("")
                 For Each r As DataRow In dtGeo.Rows
-                    ListeGEoText.Add(r.ItemArray(0))
+                    ListeGEoText.Add(r.ItemArray(0).ToString)
                 Next
                 Debug.Print("")
             End If
@@ -134,6 +134,7 @@ Module MesSqlite
             Next
             Debug.Print("")
         Catch ex As Exception
+        Finally
             CNT.Close()
         End Try
         Return ListofList
@@ -165,7 +166,8 @@ Module MesSqlite
             Dim dtAdapt As New SQLiteDataAdapter(strSQL, CNT)
             'remplissage de la datatable par l'adapteur
             dtAdapt.Fill(dt)
-            Dim GeoIndex As Integer = 10000
+            Dim GeoIndex As Integer = ListCol.IndexOf("geom")
+            GeoFlag = GeoIndex >= 0
             If OptionCOl = 1 Then
                 Dim UneListeCol As New List(Of String)
                 Dim c = 0
@@ -188,7 +190,7 @@ Module MesSqlite
                 AdaptGEO.Fill(dtGeo)
                 Debug.Print("")
                 For Each r As DataRow In dtGeo.Rows
-                    ListeGEoText.Add(r.ItemArray(0))
+                    ListeGEoText.Add(r.ItemArray(0).ToString)
                 Next
                 Debug.Print("")
             End If
@@ -202,7 +204,7 @@ Module MesSqlite
                         ListLine.Add(ListeGEoText(CptGeom))
                     Else
 
-                        ListLine.Add(r.ItemArray(i).ToString)
+                        ListLine.Add(r.Item(ListCol(i)).ToString)
                     End If
 
                 Next
@@ -244,6 +246,7 @@ Module MesSqlite
 
 
         Catch ex As Exception
+        Finally
             CNT.Close()
         End Try
         Return ListofList
@@ -273,6 +276,7 @@ Module MesSqlite
             Next
 
         Catch ex As Exception
+        Finally
             CNT.Close()
             CNT.Dispose()
         End Try
@@ -373,6 +377,8 @@ Module MesSqlite
                 ListOfCommand = SLite_Create_Param_CommandU(sql, ListOfTags, ListOfValues, ListOfTypes, LineStart, ListCondFIels, ListCondVal)
 
         End Select
+        If IsNothing(ListOfCommand) Then conn.Close() : Return False
+        Slite_Insert_FromLList_P = True
         For Each Uncommand In ListOfCommand
             Dim transaction = conn.BeginTransaction()
 
@@ -383,6 +389,7 @@ Module MesSqlite
                 ' En cas d'erreur SQL, annuler la transaction
                 Console.WriteLine(ex.Message)
                 transaction.Rollback()
+                Slite_Insert_FromLList_P = False
                 Exit For
             End Try
             ' Valider la transaction si aucune erreur n'est survenue
@@ -416,6 +423,8 @@ Module MesSqlite
                 ListOfCommand = SLite_Create_Param_CommandU(sql, ListOfTags, ListOfListValues, ListOfTypes, LineStart, ListCondFIels, ListCondVal)
 
         End Select
+        If IsNothing(ListOfCommand) Then conn.Close() : Return False
+        Slite_Insert_Row_FromLList_P = True
         For Each Uncommand In ListOfCommand
             Dim transaction = conn.BeginTransaction()
 
@@ -426,6 +435,7 @@ Module MesSqlite
                 ' En cas d'erreur SQL, annuler la transaction
                 Console.WriteLine(ex.Message)
                 transaction.Rollback()
+                Slite_Insert_Row_FromLList_P = False
                 Exit For
             End Try
             ' Valider la transaction si aucune erreur n'est survenue
@@ -465,6 +475,7 @@ Module MesSqlite
 
         ' Fermer la connexion à la base de données
         conn.Close()
+        Return True
 
 
     End Function
@@ -493,7 +504,7 @@ Module MesSqlite
 
             Next
         Catch ex As Exception
-            Debug.Print("")
+            Return Nothing
         End Try
         Return ListofCommand
     End Function
@@ -530,7 +541,7 @@ Module MesSqlite
 
             Next
         Catch ex As Exception
-            Debug.Print("")
+            Return Nothing
         End Try
         Return ListofCommand
     End Function
@@ -648,7 +659,7 @@ Module MesSqlite
 
         ElseIf MaCar.Type = "BIGINT" Then
             Try
-                YY = CInt(Val)
+                YY = CLng(Val)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -656,7 +667,7 @@ Module MesSqlite
 
         ElseIf MaCar.Type = "INTEGER" Then
             Try
-                YY = CInt(Val)
+                YY = CLng(Val)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -667,7 +678,7 @@ Module MesSqlite
                 If Val = "" Then
                     YY = Nothing
                 Else
-                    YY = CStr(Left(Val, CInt(MaCar.Size)))
+                    YY = CStr(Left(Val, If(IsNothing(MaCar.Size), Len(Val), CInt(MaCar.Size))))
                 End If
             Catch ex As Exception
                 Return Nothing
@@ -707,6 +718,8 @@ Module MesSqlite
                 ListT.Add(cleanType)
                 listFields.Add(ListT)
             End While
+            reader.Close()
+            conn.Close()
         Catch ex As Exception
             conn.Close()
             Debug.Print(ex.ToString)
@@ -734,6 +747,8 @@ Module MesSqlite
             While reader.Read
                 listFields.Add(reader.Item("name").ToString)
             End While
+            reader.Close()
+            conn.Close()
             Return listFields
         Catch ex As Exception
             conn.Close()
@@ -860,7 +875,7 @@ Module MesSqlite
                 If S <> "geom" Then SQL = SQL & ","
             End If
             If S <> "geom" Then SQL = SQL & S
-            i += 1
+            If S <> "geom" Then i += 1
         Next
         SQL = SQL & " FROM " & TblStr
         Return SQL

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Data.SQLite
 Imports Microsoft.Win32
 Imports ZwSoft.ZwCAD.DatabaseServices
 Imports CallaLix
@@ -114,6 +115,48 @@ Public Class CrsTests
         Assert.Contains("ACAD_GEOGRAPHICDATA : ", log)
         Assert.Contains("ESRI_PRJ : " & File.ReadAllText(CrsFolder & "_Crs_Esri\2154.esriwkt"), log)
     End Sub
+
+    <Fact>
+    Public Sub MesSqlite_ReadsAndWritesATableAndClosesIt()
+        SQLiteFunction.RegisterFunction(GetType(AsTextFunction))
+        Dim base = Path.Combine(Path.GetTempPath(), "callalix_" & Guid.NewGuid().ToString("N") & ".db")
+        Using cnt As New SQLiteConnection("DataSource=" & base & ";")
+            cnt.Open()
+            Call New SQLiteCommand("CREATE TABLE t(id TEXT, geom TEXT, big BIGINT, name VARCHAR); " &
+                                   "INSERT INTO t VALUES ('1', 'POINT(1 1)', 1, 'a'), ('2', 'POINT(2 2)', 2, 'b')", cnt).ExecuteNonQuery()
+        End Using
+        ' Each connection the module opens is closed again.
+        Dim opened As New HashSet(Of Object)
+        Dim changed As SQLiteConnectionEventHandler = Sub(c, e)
+                                                         If e.EventType = SQLiteConnectionEventType.Opened Then opened.Add(c)
+                                                         If e.EventType = SQLiteConnectionEventType.Closed Then opened.Remove(c)
+                                                     End Sub
+        AddHandler SQLiteConnection.Changed, changed
+
+        ' A record picked by a condition, as OE_Get_epsg_From_WktEsri reads wktesri, here with the header row.
+        Assert.Equal({New List(Of String) From {"id", "geom"}, New List(Of String) From {"2", "POINT(2 2)"}},
+                     MesSqlite.Slite_GetRecord_LLString(base, "t", 1, New List(Of String) From {"id", "geom"},
+                                                        New List(Of String) From {"id"}, New List(Of String) From {"2"}, New List(Of String) From {"="}))
+        Assert.Equal({"t"}, MesSqlite.TableListToLList(base))
+        Dim tags As New List(Of String) From {"id", "big", "name"}
+        ' A BIGINT beyond the 32-bit range, a VARCHAR without a length, and no geometry.
+        Assert.True(MesSqlite.Slite_Insert_FromLList_P(base, "t", tags, New List(Of List(Of String)) From {New List(Of String) From {"3", "3000000000", "c d"}}, False, "INSERT", 0, Nothing, Nothing))
+        ' A row with a value too many: no row is written.
+        Assert.False(MesSqlite.Slite_Insert_FromLList_P(base, "t", tags, New List(Of List(Of String)) From {New List(Of String) From {"4", "4", "e"}, New List(Of String) From {"5", "5", "f", "g"}}, False, "INSERT", 0, Nothing, Nothing))
+        Assert.Equal({New List(Of String) From {"1", "POINT(1 1)", "1", "a"}, New List(Of String) From {"2", "POINT(2 2)", "2", "b"}, New List(Of String) From {"3", "", "3000000000", "c d"}},
+                     MesSqlite.TableToListOfList(base, "t", 0))
+        RemoveHandler SQLiteConnection.Changed, changed
+        Assert.Empty(opened)
+    End Sub
+
+    ''' <summary>SpatiaLite's AsText as the SQLite queries call it; the test table keeps its geometries as text.</summary>
+    <SQLiteFunction(Name:="AsText", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class AsTextFunction
+        Inherits SQLiteFunction
+        Public Overrides Function Invoke(args As Object()) As Object
+            Return args(0)
+        End Function
+    End Class
 
     <Fact>
     Public Sub Set_CRS_OnDrawingWithRecords_ReplacesTheirSystem()
