@@ -112,8 +112,8 @@ Public Module OE_Map_OD_HexTools
             Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
             ' Every block table record is scanned, layouts and block definitions alike, so XData
             ' on entities inside a block definition also counts.
-            For Each entId As ObjectId In bt
-                Dim btr = CType(tr.GetObject(entId, OpenMode.ForRead), BlockTableRecord)
+            For Each btrId As ObjectId In bt
+                Dim btr = CType(tr.GetObject(btrId, OpenMode.ForRead), BlockTableRecord)
                 For Each objId As ObjectId In btr
                     Dim ent = TryCast(tr.GetObject(objId, OpenMode.ForRead), Entity)
                     If ent Is Nothing Then Continue For
