@@ -1154,17 +1154,17 @@ Module OE_OD_Debug
         OE_Logger.Logger_ecrire_raw("----- ZcadObject -----")
 
         Try
-            Dim ent1 = obj.ZcadObject
+            Dim zcadObj = obj.ZcadObject
 
-            If ent1 Is Nothing Then
+            If zcadObj Is Nothing Then
                 OE_Logger.Logger_ecrire_raw("ZcadObject = Nothing")
                 Exit Sub
             End If
 
-            Dim t = ent1.GetType()
+            Dim t = zcadObj.GetType()
 
             OE_Logger.Logger_ecrire_raw("ZcadObject Type : " & t.FullName)
-            OE_Logger.Logger_ecrire_raw("ToString        : " & ent1.ToString())
+            OE_Logger.Logger_ecrire_raw("ToString        : " & zcadObj.ToString())
 
             OE_Logger.Logger_ecrire_raw("")
             OE_Logger.Logger_ecrire_raw("-- COM / .NET Properties --")
@@ -1173,7 +1173,7 @@ Module OE_OD_Debug
 
                 Try
                     If p.GetIndexParameters().Length = 0 Then
-                        Dim value = p.GetValue(ent1, Nothing)
+                        Dim value = p.GetValue(zcadObj, Nothing)
                         OE_Logger.Logger_ecrire_raw("Property " & p.Name &
                               " As " & p.PropertyType.FullName &
                               " = " & If(value Is Nothing,
