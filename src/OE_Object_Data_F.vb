@@ -43,13 +43,13 @@ Module OE_Object_Data_F
         If IsNothing(selsetA) Then Exit Sub
 
         ' An object that fails is reported on the command line, and the others still get their record.
-        For Each selectedObject2 As SelectedObject In selsetA
+        For Each selectedObject As SelectedObject In selsetA
             Try
 
-                OE_OD_AttachEmptyRecordToEntity(selectedObject2.ObjectId, table_selected)
+                OE_OD_AttachEmptyRecordToEntity(selectedObject.ObjectId, table_selected)
 
             Catch ex As Exception
-                doc.Editor.WriteMessage(vbLf & "Objet " & selectedObject2.ObjectId.Handle.ToString() & " : " & ex.Message)
+                doc.Editor.WriteMessage(vbLf & "Objet " & selectedObject.ObjectId.Handle.ToString() & " : " & ex.Message)
             End Try
         Next
 
