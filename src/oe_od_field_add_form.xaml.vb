@@ -14,7 +14,7 @@ Public Class OE_OD_Table_Add_Form
     ''' Lists every OeFieldType value and preselects the first, so a type is chosen unless the user
     ''' changes it.
     ''' </summary>
-    Private Sub OE_OD_Create_Table_Form_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub OE_OD_Create_Field_Form_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         CmbDataType.Items.Clear()
 
         For Each oneEnumValue As OeFieldType In [Enum].GetValues(GetType(OeFieldType))
