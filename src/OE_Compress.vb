@@ -8,11 +8,11 @@ Module OE_Compress
     ''' Returns True only if the whole archive extracted; any exception gives False with no detail
     ''' kept.
     ''' </summary>
-    Public Function Bz2_Extract(ByVal CheminArchAs As String, ByVal chemindecomp As String) As Boolean
+    Public Function Bz2_Extract(ByVal CheminArchive As String, ByVal chemindecomp As String) As Boolean
 
         Try
             ' Closed innermost first, on failure too: tar, then bzip2, then file stream.
-            Using inStream As Stream = File.OpenRead(CheminArchAs)
+            Using inStream As Stream = File.OpenRead(CheminArchive)
                 Using bZinStream As Stream = New BZip2InputStream(inStream)
                     Using tarArchive As TarArchive = TarArchive.CreateInputTarArchive(bZinStream)
                         tarArchive.ExtractContents(chemindecomp)
