@@ -5,10 +5,10 @@ Module OE_Chaines
     ''' </summary>
     Public Function Chaine_Format_Taille(Chaine As String, Taille As Integer, Ajout As String)
         If Not IsNothing(Chaine) Then
-            Dim escape = Taille - Chaine.Length
-            If escape > 0 Then
+            Dim Manque = Taille - Chaine.Length
+            If Manque > 0 Then
                 Dim Chain = Chaine
-                For i = 1 To escape
+                For i = 1 To Manque
                     Chain = Ajout & Chain
                 Next
                 Return Chain
