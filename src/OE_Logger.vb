@@ -99,13 +99,11 @@ Module OE_Logger
         Dim Ed As Editor = doc.Editor
 
         ' Only the folder of the active drawing is logged, not its file name.
-        Dim FolderName As Object = System.IO.Path.GetDirectoryName(doc.Name)
-        Return FolderName
+        Return System.IO.Path.GetDirectoryName(doc.Name)
     End Function
     Public Function NomDuPC()
 
-        Dim MachineName As Object = Environment.MachineName
-        Return MachineName
+        Return Environment.MachineName
     End Function
 
 End Module
