@@ -678,7 +678,7 @@ Module MesSqlite
                 If Val = "" Then
                     YY = Nothing
                 Else
-                    YY = CStr(Left(Val, If(IsNothing(MaCar.Size), Len(Val), CInt(MaCar.Size))))
+                    YY = Left(Val, If(IsNothing(MaCar.Size), Len(Val), CInt(MaCar.Size)))
                 End If
             Catch ex As Exception
                 Return Nothing
