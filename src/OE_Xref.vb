@@ -23,7 +23,7 @@ Module OE_Xref
                 Dim ptIns As Point3d = PointInsert
                 Dim ImageDefId As ObjectId = Nothing
                 Dim rasterDef As RasterImageDef
-                Dim rasterDefPreviouslyExisted As Boolean = False
+                Dim rasterDefCreated As Boolean = False
                 Dim imgDictId As ObjectId = RasterImageDef.GetImageDictionary(db)
 
                 ' A drawing with no images yet has no image dictionary, so one is created.
@@ -53,7 +53,7 @@ Module OE_Xref
                     ' and lets a rollback discard it.
                     tr.AddNewlyCreatedDBObject(newRasterDef, True)
                     rasterDef = newRasterDef
-                    rasterDefPreviouslyExisted = True
+                    rasterDefCreated = True
                 End If
 
 
@@ -95,7 +95,7 @@ Module OE_Xref
                     ' has an ObjectId.
                     RasterImage.EnableReactors(True)
                     rasterImg.AssociateRasterDef(rasterDef)
-                    If rasterDefPreviouslyExisted Then
+                    If rasterDefCreated Then
                         rasterDef.Dispose()
                     End If
                 End Using
@@ -163,7 +163,7 @@ Module OE_Xref
                 Dim ptIns As Point3d = PointInsert
                 Dim ImageDefId As ObjectId = Nothing
                 Dim rasterDef As RasterImageDef
-                Dim rasterDefPreviouslyExisted As Boolean = False
+                Dim rasterDefCreated As Boolean = False
                 Dim imgDictId As ObjectId = RasterImageDef.GetImageDictionary(db)
 
                 If imgDictId.IsNull Then
@@ -187,7 +187,7 @@ Module OE_Xref
                     newRasterDef)
                     tr.AddNewlyCreatedDBObject(newRasterDef, True)
                     rasterDef = newRasterDef
-                    rasterDefPreviouslyExisted = True
+                    rasterDefCreated = True
                 End If
 
 
@@ -225,7 +225,7 @@ Module OE_Xref
 
                     RasterImage.EnableReactors(True)
                     rasterImg.AssociateRasterDef(rasterDef)
-                    If rasterDefPreviouslyExisted Then
+                    If rasterDefCreated Then
                         rasterDef.Dispose()
                     End If
                 End Using
