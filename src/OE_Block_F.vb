@@ -18,13 +18,13 @@ Module OE_Block_F
 
 	Using trans = FicDoc.TransactionManager.StartTransaction() 'Démarrage d'une transaction
 
-	  ' ObjectID must point to a block reference; 0 is OpenMode.ForRead, so nothing is changed.
-	  blkref = trans.GetObject(ObjectID, 0)
+	  ' ObjectID must point to a block reference, opened for read, so nothing is changed.
+	  blkref = trans.GetObject(ObjectID, OpenMode.ForRead)
 	  'Test si entité attributeblock
 	  If blkref.AttributeCollection.Count > 0 Then
 		atts = blkref.AttributeCollection
 		For Each attId As ObjectId In atts
-		  Dim dbObj As DBObject = trans.GetObject(attId, 0)
+		  Dim dbObj As DBObject = trans.GetObject(attId, OpenMode.ForRead)
 		  attRef = dbObj
 		  ' The first match wins, so any later attribute with the same tag is never read.
 		  If attRef.Tag.ToString() = Tag Then
