@@ -85,9 +85,7 @@ Module OE_Block_F
 		LeTrans.Commit()
 	  End Using
 
-	  Dim nId As ObjectId = Block_Insertion_Reference_ObjectId(sBlockName, LePoint3D, LaRotation, Echelle)
-
-	  Return nId
+	  Return Block_Insertion_Reference_ObjectId(sBlockName, LePoint3D, LaRotation, Echelle)
 
 	Catch ex As Exception
 	  OE_Logger.Logger_ecrire(ex.ToString)

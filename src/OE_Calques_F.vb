@@ -696,9 +696,7 @@ Module OE_Calques_F
                     MesCalques.Add(dBpt)
                 Next
             End Using
-            Dim EndBoucle As Boolean = OE_Epp_F.ListeToTableauExistant(0, CheminTableau, Feuille, MesCalques)
-
-            Return EndBoucle
+            Return OE_Epp_F.ListeToTableauExistant(0, CheminTableau, Feuille, MesCalques)
         Catch ex As Exception 'il n'y avait pas de layer state nommé
             Debug.Print("")
         End Try
