@@ -73,12 +73,12 @@ Module Oe_Ign_F
 
                 ' Min values go into the first point and max values into the second, both rounded
                 ' to whole units, so Ville(0) is the lower-left corner in window mode.
-                Dim PtMax As New Point2d(Math.Round(Math.Min(Pt3d.X, Pt3d2.X), 0), Math.Round(Math.Min(Pt3d.Y, Pt3d2.Y), 0))
-                Dim PtMin As New Point2d(Math.Round(Math.Max(Pt3d.X, Pt3d2.X), 0), Math.Round(Math.Max(Pt3d.Y, Pt3d2.Y), 0))
+                Dim PtMin As New Point2d(Math.Round(Math.Min(Pt3d.X, Pt3d2.X), 0), Math.Round(Math.Min(Pt3d.Y, Pt3d2.Y), 0))
+                Dim PtMax As New Point2d(Math.Round(Math.Max(Pt3d.X, Pt3d2.X), 0), Math.Round(Math.Max(Pt3d.Y, Pt3d2.Y), 0))
 
                 Dim new_listvertex As New List(Of Point2d)
-                new_listvertex.Add(PtMax)
                 new_listvertex.Add(PtMin)
+                new_listvertex.Add(PtMax)
                 ListListvertexCopyClean.Add(new_listvertex)
             Else
                 listSelPolyline = Oe_Selection_F.OE_Selection_Filter_Object_Layer("LWPOLYLINE", "*")
