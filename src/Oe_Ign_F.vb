@@ -132,8 +132,8 @@ Module Oe_Ign_F
                     ' grid always reaches the far edge. Math.Round rounds halves to even: a
                     ' 2500-wide span with 1000 tiles gives Round(2.5) = 2, plus 1, so 3 columns
                     ' covering 3000 units.
-                    Dim Dekan As Integer = Math.Round(Xpgm / SizeTiles, 0) + 1
-                    Dim Bekan As Integer = Math.Round(YpgM / SizeTiles, 0) + 1
+                    Dim NbColonnes As Integer = Math.Round(Xpgm / SizeTiles, 0) + 1
+                    Dim NbLignes As Integer = Math.Round(YpgM / SizeTiles, 0) + 1
 
                     Dim ListPointMax As List(Of Point2d) = New List(Of Point2d)
                     Dim ListPointMin As List(Of Point2d) = New List(Of Point2d)
@@ -141,8 +141,8 @@ Module Oe_Ign_F
                     ' Columns are the outer loop and rows the inner one. ListPointMin and
                     ' ListPointMax are filled in step, so the same index gives the two corners of
                     ' one tile.
-                    For i As Integer = 1 To Dekan
-                        For f As Integer = 1 To Bekan
+                    For i As Integer = 1 To NbColonnes
+                        For f As Integer = 1 To NbLignes
                             Avgm = SizeTiles * (i - 1)
                             Aempm = SizeTiles * (f - 1)
                             Dim NewPtMi As New Point2d(Ville(0).X + Avgm, Ville(0).Y + Aempm)
@@ -348,9 +348,9 @@ Module Oe_Ign_F
             ' This forces TLS 1.2 for the HTTPS request. The setting is process-wide, not just for
             ' this client.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Dim client48 As New WebClient
+            Dim client As New WebClient
             Try
-                Dim myImageData As Byte() = client48.DownloadData(urlco)
+                Dim myImageData As Byte() = client.DownloadData(urlco)
                 ' Image types that System.Drawing saves are decoded and re-saved with FormatImage.
                 ' Any other type (svg included) is written as raw bytes, and its path is added a third time.
                 If Formatu = "image" AndAlso FormatImage IsNot Nothing Then
@@ -368,7 +368,7 @@ Module Oe_Ign_F
                 System.Windows.MessageBox.Show("problème de connexion avec le serveur")
             End Try
 
-            client48.Dispose()
+            client.Dispose()
 
         End If
         Return ListRetour
