@@ -42,7 +42,7 @@ Module OE_Cadastre_F
 	  Next
 
 	  For Each file In LhttpList_dxf
-		Dim ok_convert As Boolean = OE_Compress.TarBz2_Extract_Dxf(file, Piksi_Cadastre_dxf_chemin)
+		OE_Compress.TarBz2_Extract_Dxf(file, Piksi_Cadastre_dxf_chemin)
 	  Next
 
 	  Dim Table_test As String() = System.IO.Directory.GetFiles(Piksi_Cadastre_dxf_chemin, "*.DXF", IO.SearchOption.TopDirectoryOnly)
@@ -53,7 +53,7 @@ Module OE_Cadastre_F
 		Dim Rotation_bloc As Double = 0
 		Dim Scale_bloc As Double = 1
 
-		Dim test_obj As ObjectId = Block_Insertion_From_File_ObjectId(test, Point3d_Insertion, Rotation_bloc, Scale_bloc)
+		Block_Insertion_From_File_ObjectId(test, Point3d_Insertion, Rotation_bloc, Scale_bloc)
 		' Only the DXF is deleted; the archives stay, so a later run extracts them again without
 		' downloading.
 		System.IO.File.Delete(test)

@@ -207,7 +207,7 @@ Module Oe_Ign_F
                             ' message and leaves no file, so that tile is skipped.
                             If System.IO.File.Exists(Pointy.Chemin) Then
                                 Dim RasterPointInsert As New Point3d(Pointy.PointInsert.X, Pointy.PointInsert.Y, 0)
-                                Dim Re1 As Boolean = OE_Xref.InsererRaster3(Pointy.Nom, Pointy.Chemin, 0, SizeTiles, IgnOptForm.HS_Fade.Value, RasterPointInsert)
+                                OE_Xref.InsererRaster3(Pointy.Nom, Pointy.Chemin, 0, SizeTiles, IgnOptForm.HS_Fade.Value, RasterPointInsert)
                             End If
                         Next
 
@@ -215,7 +215,7 @@ Module Oe_Ign_F
                     ElseIf IgnOptForm.MonApp = "application" Then
                         ' Application mode sends one request for the whole extent and inserts
                         ' nothing.
-                        Dim Cheminy As List(Of String) = IgnDownloadTiles(IgnOptForm.TB_OutputPath.Text, Ville(0), Ville(1), IgnOptForm.CB_Format.Text, FormatTypy, FormatTypyDraw, IgnOptForm.CB_Size.Text, IgnOptForm.CB_Services.Text, IgnOptForm.CB_Src.Text, IgnOptForm.CB_Clef.Text, IgnOptForm.WMs_Stat)
+                        IgnDownloadTiles(IgnOptForm.TB_OutputPath.Text, Ville(0), Ville(1), IgnOptForm.CB_Format.Text, FormatTypy, FormatTypyDraw, IgnOptForm.CB_Size.Text, IgnOptForm.CB_Services.Text, IgnOptForm.CB_Src.Text, IgnOptForm.CB_Clef.Text, IgnOptForm.WMs_Stat)
                     End If
 
                     Debug.Print("prout")
