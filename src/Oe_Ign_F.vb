@@ -181,8 +181,8 @@ Module Oe_Ign_F
                             km += 1
 
                             TileFichier.PointInsert = Pointy
-                            TileFichier.Chemin = ListePt(0).ToString
-                            TileFichier.Nom = ListePt(1).ToString
+                            TileFichier.Chemin = ListePt(0)
+                            TileFichier.Nom = ListePt(1)
 
                             ListPArentsPolys2.Add(TileFichier)
 
