@@ -104,12 +104,12 @@ Module Oe_Ign_F
 
             End If
             For Each Ville In ListListvertexCopyClean
-                Dim Xpgm As Long = (Ville(1).X - Ville(0).X)
-                Dim YpgM As Long = (Ville(1).Y - Ville(0).Y)
-                Dim Avgm As Long
-                Dim Aempm As Long
+                Dim Largeur As Long = (Ville(1).X - Ville(0).X)
+                Dim Hauteur As Long = (Ville(1).Y - Ville(0).Y)
+                Dim DecalageX As Long
+                Dim DecalageY As Long
                 ' An outline of zero width covers no area: it has no tile to download.
-                If Xpgm = 0 Then Continue For
+                If Largeur = 0 Then Continue For
 
                 Dim ProgressForm As New OE_Progress_Form
 
@@ -120,8 +120,8 @@ Module Oe_Ign_F
                     Else
                         ' For selected outlines, the tile side is the outline width capped at 1000
                         ' units. Window mode uses the slider value instead.
-                        If Xpgm < 1000 Then
-                            SizeTiles = Xpgm
+                        If Largeur < 1000 Then
+                            SizeTiles = Largeur
                         Else
                             SizeTiles = 1000
                         End If
@@ -132,8 +132,8 @@ Module Oe_Ign_F
                     ' grid always reaches the far edge. Math.Round rounds halves to even: a
                     ' 2500-wide span with 1000 tiles gives Round(2.5) = 2, plus 1, so 3 columns
                     ' covering 3000 units.
-                    Dim NbColonnes As Integer = Math.Round(Xpgm / SizeTiles, 0) + 1
-                    Dim NbLignes As Integer = Math.Round(YpgM / SizeTiles, 0) + 1
+                    Dim NbColonnes As Integer = Math.Round(Largeur / SizeTiles, 0) + 1
+                    Dim NbLignes As Integer = Math.Round(Hauteur / SizeTiles, 0) + 1
 
                     Dim ListPointMax As List(Of Point2d) = New List(Of Point2d)
                     Dim ListPointMin As List(Of Point2d) = New List(Of Point2d)
@@ -143,10 +143,10 @@ Module Oe_Ign_F
                     ' one tile.
                     For i As Integer = 1 To NbColonnes
                         For f As Integer = 1 To NbLignes
-                            Avgm = SizeTiles * (i - 1)
-                            Aempm = SizeTiles * (f - 1)
-                            Dim NewPtMi As New Point2d(Ville(0).X + Avgm, Ville(0).Y + Aempm)
-                            Dim NewPtMa As New Point2d(CDbl(Ville(0).X + Avgm + SizeTiles), CDbl(Ville(0).Y + Aempm + SizeTiles))
+                            DecalageX = SizeTiles * (i - 1)
+                            DecalageY = SizeTiles * (f - 1)
+                            Dim NewPtMi As New Point2d(Ville(0).X + DecalageX, Ville(0).Y + DecalageY)
+                            Dim NewPtMa As New Point2d(CDbl(Ville(0).X + DecalageX + SizeTiles), CDbl(Ville(0).Y + DecalageY + SizeTiles))
                             ListPointMin.Add(NewPtMi)
                             ListPointMax.Add(NewPtMa)
                         Next
